@@ -32,6 +32,7 @@ Public Class CountingEncoderBindingElement
         JournalService
         StatusService
         HubService
+        JobProcService
     End Enum
 
     Friend Property ServiceType As ServiceTypes
