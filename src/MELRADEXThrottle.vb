@@ -1046,9 +1046,88 @@ Public Class MELRADEXThrottle
       End Try
    End Sub
 
+   ''' <summary>
+   ''' Adds one chunk of a streamed write, as CountingStream.Write hands it in, to the agent, job,
+   ''' task and endpoint totals. SaveWriteStatistics counts the message itself once, so WriteCount
+   ''' is not raised here, and nothing sleeps here.
+   ''' </summary>
    Friend Sub IncrementWriteStreamCounters(JobId As Guid, TaskId As Guid, DestMachine As String, EncodedBytesWritten As Integer, LogDetailLevel As MELRADEXEnums.LogDetailLevels, TraceMsg As Text.StringBuilder)
+      Dim JobStats As TransmissionStats = Nothing
+      Dim TaskStats As TransmissionStatistics = Nothing
+      Dim MachineStats As TransmissionStats = Nothing
 
+      SyncLock m_LockObj
+         With m_TransStatsForSystem
+            .TransStats.WriteEncodedBytes += EncodedBytesWritten
+            .BytesInInterval += EncodedBytesWritten
+         End With
 
+         If JobId <> Guid.Empty Then
+            If Not m_TransStatsByJob.TryGetValue(JobId, JobStats) Then
+               JobStats = New TransmissionStats
+               JobStats.TransStats.JobId = JobId
+               JobStats.TransStats.JobDisplayId = ""
+               JobStats.TransStats.JobJournalLogTaskId = ""
+               JobStats.LimitPercentOfNet = 1.0
+               JobStats.JobEndpointDict = New Dictionary(Of String, EndpointStatsForJob)(256, StringComparer.OrdinalIgnoreCase)
+               m_TransStatsByJob.Add(JobId, JobStats)
+            End If
+
+            With JobStats
+               .TransStats.WriteEncodedBytes += EncodedBytesWritten
+               .BytesInInterval += EncodedBytesWritten
+            End With
+
+            If TaskId <> Guid.Empty Then
+               If Not JobStats.TransStatsByTask.TryGetValue(TaskId, TaskStats) Then
+                  TaskStats = New TransmissionStatistics
+                  TaskStats.JobId = JobId
+                  TaskStats.JobDisplayId = JobStats.TransStats.JobDisplayId
+                  TaskStats.JobJournalLogTaskId = JobStats.TransStats.JobJournalLogTaskId
+
+                  JobStats.TransStatsByTask.Add(TaskId, TaskStats)
+               End If
+
+               TaskStats.WriteEncodedBytes += EncodedBytesWritten
+            End If
+         End If
+
+         If Len(DestMachine) > 0 Then
+            If Not m_TransStatsByEndpoint.TryGetValue(DestMachine, MachineStats) Then
+               MachineStats = New TransmissionStats
+               MachineStats.TransStats.URIPath = DestMachine
+               MachineStats.TransStats.JobDisplayId = ""
+               MachineStats.TransStats.JobJournalLogTaskId = ""
+               MachineStats.LimitPercentOfNet = 1.0
+               m_TransStatsByEndpoint.Add(DestMachine, MachineStats)
+            End If
+
+            With MachineStats
+               .TransStats.WriteEncodedBytes += EncodedBytesWritten
+               .BytesInInterval += EncodedBytesWritten
+            End With
+
+            If JobStats IsNot Nothing Then
+               Dim JobToEndpointStats As EndpointStatsForJob = Nothing
+
+               If Not JobStats.JobEndpointDict.TryGetValue(DestMachine, JobToEndpointStats) Then
+                  JobToEndpointStats = New EndpointStatsForJob
+                  JobToEndpointStats.EndpointData = MachineStats
+
+                  JobStats.JobEndpointDict.Add(DestMachine, JobToEndpointStats)
+               End If
+
+               JobToEndpointStats.BytesInInterval += EncodedBytesWritten
+            End If
+         End If
+      End SyncLock
+
+      If TraceMsg IsNot Nothing AndAlso (LogDetailLevel And MELRADEXEnums.LogDetailLevels.WcfEncoderTrace) <> 0 Then
+         TraceMsg.AppendFormat("WriteMessage Stream Bytes={0:n0}, JobId={1}, TaskId={2}, Machine={3}, Total System Write Bytes={4}",
+                               EncodedBytesWritten, JobId.ToString, TaskId.ToString, DestMachine,
+                               cMELRADEX.MELRADEX_FormatByteCount(m_TransStatsForSystem.TransStats.WriteEncodedBytes, False, False, False))
+         cMELRADEX.cMELRADEXLog.InsertMsg(TraceMsg.ToString, True, True)
+      End If
    End Sub
 
    ''' <summary>

@@ -16,4 +16,18 @@ Public Class EncoderTests
         Assert.Equal(1, Throttle(JobId).ReadCount)
     End Sub
 
+    <Fact>
+    Public Sub StreamedWriteCountsEachChunk()
+        Dim Encoder As MessageEncoder = NewEncoder("http://streamhost:8080/JalviLiaTests")
+        Dim Agent As Long = Throttle(Guid.Empty).WriteEncodedBytes
+        Dim Endpoint As Long = Throttle.StatisticsForEndpoint("STREAMHOST", 0, 0).WriteEncodedBytes
+        Dim Output As New IO.MemoryStream
+
+        Encoder.WriteMessage(NewMessage(New String("x"c, 5000)), Output)
+
+        ' The message itself adds the TCP overhead of 0 bytes, 114, to the agent only.
+        Assert.Equal(Agent + Output.ToArray().Length + 114, Throttle(Guid.Empty).WriteEncodedBytes)
+        Assert.Equal(Endpoint + Output.ToArray().Length, Throttle.StatisticsForEndpoint("STREAMHOST", 0, 0).WriteEncodedBytes)
+    End Sub
+
 End Class
