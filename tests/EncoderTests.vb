@@ -1,7 +1,5 @@
 Public Class EncoderTests
 
-    Private ReadOnly Buffers As BufferManager = BufferManager.CreateBufferManager(0, 1000000)
-
     <Fact>
     Public Sub MessagePassesUnchangedAndIsCounted()
         Dim JobId As Guid = Guid.NewGuid()
@@ -28,6 +26,27 @@ Public Class EncoderTests
         ' The message itself adds the TCP overhead of 0 bytes, 114, to the agent only.
         Assert.Equal(Agent + Output.ToArray().Length + 114, Throttle(Guid.Empty).WriteEncodedBytes)
         Assert.Equal(Endpoint + Output.ToArray().Length, Throttle.StatisticsForEndpoint("STREAMHOST", 0, 0).WriteEncodedBytes)
+    End Sub
+
+    <Fact>
+    Public Sub FailingInnerReadIsAttachedAndNotRethrown()
+        Dim Inner As New FailingEncodingElement With {.Failures = 1}
+        Dim Encoder As MessageEncoder = NewEncoder("http://127.0.0.1:8080/JalviLiaTests", Inner)
+        ClearLog()
+
+        Assert.Null(Encoder.ReadMessage(Segment(Envelope("")), Buffers, Encoder.ContentType))
+        Assert.Contains("inner encoder failed", LogText())
+    End Sub
+
+    <Fact>
+    Public Sub FailedBufferedWriteIsTriedOnceMore()
+        Dim Inner As New FailingEncodingElement With {.Failures = 1}
+        Dim Encoder As MessageEncoder = NewEncoder("http://127.0.0.1:8080/JalviLiaTests", Inner)
+
+        Dim Bytes As ArraySegment(Of Byte) = Encoder.WriteMessage(NewMessage("hello"), 65536, Buffers, 0)
+
+        Assert.Equal(2, Inner.Calls)
+        Assert.Equal("hello", Encoder.ReadMessage(Bytes, Buffers, Encoder.ContentType).GetBody(Of String)())
     End Sub
 
 End Class
