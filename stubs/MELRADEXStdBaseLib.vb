@@ -51,7 +51,7 @@ Namespace MELRADEXStdBaseLib
             SyncLock m_Routines
                 m_LastHandle += 1
                 Handle = m_LastHandle
-                m_Routines.Add(Handle, New KeyValuePair(Of String, Double)(Routine, Stopwatch.GetTimestamp() * 1000.0 / Stopwatch.Frequency))
+                m_Routines.Add(Handle, New KeyValuePair(Of String, Double)(Routine, MELRADEXStdBaseWLib.MELRADEXBaseW.HighResTimer()))
             End SyncLock
 
             cMELRADEXLog.InsertMsg("Enter " & Routine)
@@ -69,7 +69,7 @@ Namespace MELRADEXStdBaseLib
                 m_Routines.Remove(Handle)
             End SyncLock
 
-            cMELRADEXLog.InsertMsg($"Exit {Entry.Key}, {Stopwatch.GetTimestamp() * 1000.0 / Stopwatch.Frequency - Entry.Value:n3} ms")
+            cMELRADEXLog.InsertMsg($"Exit {Entry.Key}, {MELRADEXStdBaseWLib.MELRADEXBaseW.HighResTimer() - Entry.Value:n3} ms")
         End Sub
 
         ''' <summary>
