@@ -15,7 +15,8 @@ Imports System.Diagnostics
 ''' <summary>
 ''' Forwards content type, media type and version to the inner encoder and lets it do all reading
 ''' and writing. Around each call it reports byte counts to the throttle and writes trace lines.
-''' Exceptions are attached with MELRADEX_ErrAttach and not rethrown.
+''' Exceptions are attached with MELRADEX_ErrAttach; only a failure of the inner encoder then
+''' reaches the caller.
 ''' </summary>
 Public Class CountingEncoder
     Inherits MessageEncoder
@@ -67,7 +68,7 @@ Public Class CountingEncoder
 
     ''' <summary>
     ''' The byte count is buffer.Count, the full segment handed in. If the inner read fails, the
-    ''' error is attached and Nothing is returned in place of a message.
+    ''' error is attached and rethrown, so no Nothing is returned in place of a message.
     ''' </summary>
     Public Overrides Function ReadMessage(ByVal buffer As ArraySegment(Of Byte), ByVal bufferManager As BufferManager, ByVal contentType As String) As Message
 
@@ -103,6 +104,7 @@ Public Class CountingEncoder
 
         Catch ex As Exception
             cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            If message Is Nothing Then Throw
         Finally
             ' Runs on success and failure alike, so the caller's task id is always restored.
             cMELRADEX.LogTaskId = saveLogTaskId
@@ -147,6 +149,7 @@ Public Class CountingEncoder
 
         Catch ex As Exception
             cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            If message Is Nothing Then Throw
         Finally
             cMELRADEX.LogTaskId = saveLogTaskId
         End Try
@@ -185,6 +188,7 @@ Public Class CountingEncoder
             WriteTraceLines(LogMsg, LogDetailLevel)
         Catch ex As Exception
             cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            If message Is Nothing Then Throw
         Finally
             cMELRADEX.LogTaskId = saveLogTaskId
         End Try
@@ -226,6 +230,7 @@ Public Class CountingEncoder
 
         Catch ex As Exception
             cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            If message Is Nothing Then Throw
         Finally
             cMELRADEX.LogTaskId = saveLogTaskId
         End Try
@@ -333,13 +338,14 @@ Public Class CountingEncoder
 
     ''' <summary>
     ''' Bytes are reported chunk by chunk from CountingStream.Write, so SaveWriteStatistics gets 0
-    ''' as its byte count here. On failure the error is attached and not rethrown, and unlike the
-    ''' buffered writes nothing is retried.
+    ''' as its byte count here. A failure of the inner write is attached and rethrown, one after it
+    ''' is only attached, and unlike the buffered writes nothing is retried.
     ''' </summary>
     Public Overrides Sub WriteMessage(ByVal message As Message, ByVal stream As Stream)
 
         Dim saveLogTaskId As String = cMELRADEX.LogTaskId
         Dim WcfMessageType As Integer
+        Dim Written As Boolean
 
         Try
             cMELRADEX.LogTaskId = m_BindingElement.LogTaskId
@@ -353,6 +359,7 @@ Public Class CountingEncoder
 
             '2017-02-11
             Me.m_InnerEncoder.WriteMessage(message, New CountingStream(m_BindingElement, stream, JobId, TaskId, Me.MachineNameFromURI(m_BindingElement.EndpointAddress)))
+            Written = True
 
             '2017-02-09
             If Not MELRADEXThrottle.cMELRADEXThrottle Is Nothing Then
@@ -367,6 +374,7 @@ Public Class CountingEncoder
             WriteTraceLines(LogMsg, LogDetailLevel)
         Catch ex As Exception
             cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            If Not Written Then Throw
         Finally
             cMELRADEX.LogTaskId = saveLogTaskId
         End Try

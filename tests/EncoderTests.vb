@@ -29,12 +29,14 @@ Public Class EncoderTests
     End Sub
 
     <Fact>
-    Public Sub FailingInnerReadIsAttachedAndNotRethrown()
-        Dim Inner As New FailingEncodingElement With {.Failures = 1}
+    Public Sub FailingInnerEncoderIsAttachedAndRethrown()
+        Dim Inner As New FailingEncodingElement With {.Failures = 3}
         Dim Encoder As MessageEncoder = NewEncoder("http://127.0.0.1:8080/JalviLiaTests", Inner)
         ClearLog()
 
-        Assert.Null(Encoder.ReadMessage(Segment(Envelope("")), Buffers, Encoder.ContentType))
+        Assert.Throws(Of InvalidOperationException)(Function() Encoder.ReadMessage(Segment(Envelope("")), Buffers, Encoder.ContentType))
+        Assert.Throws(Of InvalidOperationException)(Function() Encoder.ReadMessage(New IO.MemoryStream(Envelope("")), 65536, Encoder.ContentType))
+        Assert.Throws(Of InvalidOperationException)(Sub() Encoder.WriteMessage(NewMessage("hello"), New IO.MemoryStream))
         Assert.Contains("inner encoder failed", LogText())
     End Sub
 
