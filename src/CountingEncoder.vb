@@ -276,8 +276,10 @@ Public Class CountingEncoder
             If answer.Count = 0 Then
                 ' A default ArraySegment has Count 0, so the write is repeated only when the
                 ' failure came before the inner encoder returned. If it came later, the finished
-                ' segment is returned without statistics. A failure in this second write is not
-                ' caught and reaches WCF; Finally still restores the task id.
+                ' segment is returned without statistics. A message the inner encoder has begun to
+                ' write cannot be written again, so its failure is rethrown instead. A failure in
+                ' this second write is not caught and reaches WCF; Finally still restores the task id.
+                If message.State <> MessageState.Created Then Throw
                 answer = Me.m_InnerEncoder.WriteMessage(message, maxMessageSize, bufferManager, messageOffset)
             End If
         Finally
@@ -326,6 +328,7 @@ Public Class CountingEncoder
             '  then  not run Finally clause statements in this case.  
             '     Instead, run here, similar to what was tdone for Media transfer
             If answer.Count = 0 Then
+                If message.State <> MessageState.Created Then Throw
                 answer = Me.m_InnerEncoder.WriteMessage(message, maxMessageSize, bufferManager)
             End If
         Finally
