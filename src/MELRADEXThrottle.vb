@@ -644,14 +644,16 @@ Public Class MELRADEXThrottle
 
    ''' <summary>
    ''' Completes the throughput sample for the timed message sent to this endpoint, using the
-   ''' acknowledgement carried by a read message. The Finally clears TimedMsgNumber on every path,
-   ''' including the early exits. Each timed message therefore yields at most one sample, and the
-   ''' next large write may start a new one. Errors are logged and not rethrown.
+   ''' acknowledgement carried by a read message. The Finally clears TimedMsgNumber on every path
+   ''' but one: an acknowledgement of earlier messages of the same session leaves the sample
+   ''' pending. Each timed message therefore yields at most one sample, and the next large write
+   ''' may start a new one. Errors are logged and not rethrown.
    ''' </summary>
    Private Sub ProcessTimedBlock(EndpointStats As TransmissionStats, Message As ServiceModel.Channels.Message,
                                  TraceMsg As Text.StringBuilder, LogDetailLevel As MELRADEXEnums.LogDetailLevels,
                                  EncodedBytesRead As Integer)
       Dim AckLow As Long
+      Dim KeepPending As Boolean
 
       With EndpointStats
          Try
@@ -672,6 +674,7 @@ Public Class MELRADEXThrottle
             If AckHigh < .TimedMsgNumber OrElse AckSession <> .TimedMsgSessionId Then
                ' Session ending and would be followed by a retry with higher timed message number
                ' Wrong session or transmission collision
+               KeepPending = (AckSession = .TimedMsgSessionId)
                Exit Sub
             End If
 
@@ -731,7 +734,7 @@ Public Class MELRADEXThrottle
          Catch ex As Exception
             cMELRADEX.MELRADEX_ErrAttach(0, "Unexpected error in MELRADEXThrottle.ProcessTimedBlock", False, -1, False, 0, 0, ex, "")
          Finally
-            .TimedMsgNumber = 0
+            If Not KeepPending Then .TimedMsgNumber = 0
          End Try
       End With
    End Sub
