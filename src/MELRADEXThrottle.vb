@@ -624,9 +624,11 @@ Public Class MELRADEXThrottle
          End If
 
          If IsComplete Then
-            ' Runs after the lock is released, and only for a source endpoint that had a timed
-            ' message pending.
-            ProcessTimedBlock(MachineStats, Message, TraceMsg, LogDetailLevel, EncodedBytesRead)
+            ' Runs under the lock again, as the timer and the writers change the same samples, and
+            ' only for a source endpoint that had a timed message pending.
+            SyncLock m_LockObj
+               ProcessTimedBlock(MachineStats, Message, TraceMsg, LogDetailLevel, EncodedBytesRead)
+            End SyncLock
          End If
       Catch ex As Exception
          ' Any failure switches DebugMode on and starts logging before the error is recorded and
@@ -938,66 +940,70 @@ Public Class MELRADEXThrottle
             cMELRADEX.cMELRADEXLog.DumpWrapTrace(False)
          End If
 
-         ' A job is throttled either against its share of the destination endpoint or, with no
-         ' destination, against its own local limit, never both.
-         If JobStats IsNot Nothing Then
-            With JobStats
-               JobToEndpointStats = Nothing
+         ' The baselines below are read and written back under the lock, as reads add to them
+         ' and other writers throttle against them.
+         SyncLock m_LockObj
+            ' A job is throttled either against its share of the destination endpoint or, with no
+            ' destination, against its own local limit, never both.
+            If JobStats IsNot Nothing Then
+               With JobStats
+                  JobToEndpointStats = Nothing
 
-               If MachineStats IsNot Nothing Then
-                  .JobEndpointDict.TryGetValue(DestMachine, JobToEndpointStats)
-               End If
+                  If MachineStats IsNot Nothing Then
+                     .JobEndpointDict.TryGetValue(DestMachine, JobToEndpointStats)
+                  End If
 
-               If JobToEndpointStats IsNot Nothing Then
-                  ' Throttle the job to endpoint
-                  ThrottleWrite(EncodedBytesWritten, .LimitBytesPerMS, JobToEndpointStats.LimitDynBytesPerMS,
-                                JobToEndpointStats.LastWriteStartTime, JobToEndpointStats.LastWriteReadBytes,
-                                JobToEndpointStats.BytesInInterval,
-                                JobStats.TransStats.JobId, DestMachine,
-                                TraceMsg, LogDetailLevel,
-                                NoDelayStart, SleepInterval)
+                  If JobToEndpointStats IsNot Nothing Then
+                     ' Throttle the job to endpoint
+                     ThrottleWrite(EncodedBytesWritten, .LimitBytesPerMS, JobToEndpointStats.LimitDynBytesPerMS,
+                                   JobToEndpointStats.LastWriteStartTime, JobToEndpointStats.LastWriteReadBytes,
+                                   JobToEndpointStats.BytesInInterval,
+                                   JobStats.TransStats.JobId, DestMachine,
+                                   TraceMsg, LogDetailLevel,
+                                   NoDelayStart, SleepInterval)
 
-                  ' Reset the Job global level timers since the task level is more granular
-                  .LastWriteStartTime = 0
-                  ' Clearing the job's own baseline means a later write of this job without a
-                  ' destination starts fresh: its first local ThrottleWrite only records time and
-                  ' bytes.
-                  .LastWriteReadBytes = 0
-               Else
+                     ' Reset the Job global level timers since the task level is more granular
+                     .LastWriteStartTime = 0
+                     ' Clearing the job's own baseline means a later write of this job without a
+                     ' destination starts fresh: its first local ThrottleWrite only records time and
+                     ' bytes.
+                     .LastWriteReadBytes = 0
+                  Else
+                     '###################################################################
+                     ' Throttle the job to the LOCAL Agent
+                     ThrottleWrite(EncodedBytesWritten, .LimitBytesPerMS, .LimitDynBytesPerMS,
+                                   .LastWriteStartTime, .LastWriteReadBytes, JobStats.BytesInInterval,
+                                   .TransStats.JobId, .TransStats.URIPath,
+                                   TraceMsg, LogDetailLevel,
+                                   NoDelayStart, SleepInterval)
+                  End If
+               End With
+            End If
+
+            If MachineStats IsNot Nothing Then
+               With MachineStats
                   '###################################################################
-                  ' Throttle the job to the LOCAL Agent
+                  ' Throttle the job to the DEST Agent
                   ThrottleWrite(EncodedBytesWritten, .LimitBytesPerMS, .LimitDynBytesPerMS,
-                                .LastWriteStartTime, .LastWriteReadBytes, JobStats.BytesInInterval,
+                                .LastWriteStartTime, .LastWriteReadBytes, MachineStats.BytesInInterval,
                                 .TransStats.JobId, .TransStats.URIPath,
                                 TraceMsg, LogDetailLevel,
                                 NoDelayStart, SleepInterval)
-               End If
-            End With
-         End If
+               End With
+            End If
 
-         If MachineStats IsNot Nothing Then
-            With MachineStats
+            ' The agent level always runs last. Its JobId is empty, so the trace names the machine,
+            ' "System".
+            With m_TransStatsForSystem
                '###################################################################
-               ' Throttle the job to the DEST Agent
+               ' Throttle the agent
                ThrottleWrite(EncodedBytesWritten, .LimitBytesPerMS, .LimitDynBytesPerMS,
-                             .LastWriteStartTime, .LastWriteReadBytes, MachineStats.BytesInInterval,
+                             .LastWriteStartTime, .LastWriteReadBytes, m_TransStatsForSystem.BytesInInterval,
                              .TransStats.JobId, .TransStats.URIPath,
                              TraceMsg, LogDetailLevel,
                              NoDelayStart, SleepInterval)
             End With
-         End If
-
-         ' The agent level always runs last. Its JobId is empty, so the trace names the machine,
-         ' "System".
-         With m_TransStatsForSystem
-            '###################################################################
-            ' Throttle the agent
-            ThrottleWrite(EncodedBytesWritten, .LimitBytesPerMS, .LimitDynBytesPerMS,
-                          .LastWriteStartTime, .LastWriteReadBytes, m_TransStatsForSystem.BytesInInterval,
-                          .TransStats.JobId, .TransStats.URIPath,
-                          TraceMsg, LogDetailLevel,
-                          NoDelayStart, SleepInterval)
-         End With
+         End SyncLock
 
          If TraceMsg IsNot Nothing Then
             If JobStats IsNot Nothing Then
