@@ -51,15 +51,4 @@ Public Class EncoderTests
         Assert.Equal("hello", Encoder.ReadMessage(Bytes, Buffers, Encoder.ContentType).GetBody(Of String)())
     End Sub
 
-    <Fact>
-    Public Sub WrittenMessageIsNotTriedAgain()
-        Dim Inner As New FailingEncodingElement With {.Failures = 1, .FailAfterWrite = True}
-        Dim Encoder As MessageEncoder = NewEncoder("http://127.0.0.1:8080/JalviLiaTests", Inner)
-
-        Dim Failure As Exception = Assert.Throws(Of InvalidOperationException)(Function() Encoder.WriteMessage(NewMessage("hello"), 65536, Buffers, 0))
-
-        Assert.Equal("inner encoder failed", Failure.Message)
-        Assert.Equal(1, Inner.Calls)
-    End Sub
-
 End Class

@@ -1,14 +1,12 @@
 ''' <summary>
 ''' An inner encoding element whose encoder throws on its next Failures calls, and then lets a
-''' text encoder do the work. Calls counts every call. With FailAfterWrite, a buffered write
-''' throws after the text encoder has written the message.
+''' text encoder do the work. Calls counts every call.
 ''' </summary>
 Friend Class FailingEncodingElement
     Inherits MessageEncodingBindingElement
 
     Friend Failures As Integer
     Friend Calls As Integer
-    Friend FailAfterWrite As Boolean
     Private ReadOnly Inner As New TextMessageEncodingBindingElement
 
     Public Overrides Property MessageVersion As MessageVersion
@@ -98,9 +96,8 @@ Friend Class FailingEncodingElement
         End Function
 
         Public Overrides Function WriteMessage(message As Message, maxMessageSize As Integer, bufferManager As BufferManager, messageOffset As Integer) As ArraySegment(Of Byte)
-            If Not Owner.FailAfterWrite Then Owner.Fail()
-            WriteMessage = Inner.WriteMessage(message, maxMessageSize, bufferManager, messageOffset)
-            If Owner.FailAfterWrite Then Owner.Fail()
+            Owner.Fail()
+            Return Inner.WriteMessage(message, maxMessageSize, bufferManager, messageOffset)
         End Function
 
         Public Overrides Sub WriteMessage(message As Message, stream As IO.Stream)

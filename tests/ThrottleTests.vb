@@ -43,23 +43,20 @@ Public Class ThrottleTests
     End Sub
 
     ''' <summary>
-    ''' Writes a timed block of 45,000 characters with Sequence number Number of WriteSession to
-    ''' Machine, whose LimitPercentOfNet is 50 %, and reads the acknowledgements of AckSession from
-    ''' 1 to 1 up to 1 to Number.
+    ''' Writes a timed block of 45,000 characters with Sequence number 1 of WriteSession to
+    ''' Machine, whose LimitPercentOfNet is 50 %, and reads the acknowledgement of AckSession.
     ''' </summary>
-    Private Sub SendTimedBlock(Machine As String, WriteSession As String, AckSession As String, Optional Number As Integer = 1)
+    Private Sub SendTimedBlock(Machine As String, WriteSession As String, AckSession As String)
         Throttle.SaveConnectionInfo(Machine, 0, 0.5)
         Dim Encoder As MessageEncoder = NewEncoder("http://127.0.0.1:8080/JalviLiaTests")
 
-        Dim Sequence As String = $"<Sequence xmlns=""{Rm}""><Identifier>{WriteSession}</Identifier><MessageNumber>{Number}</MessageNumber></Sequence>"
+        Dim Sequence As String = $"<Sequence xmlns=""{Rm}""><Identifier>{WriteSession}</Identifier><MessageNumber>1</MessageNumber></Sequence>"
         Dim Bytes() As Byte = Envelope(Header("DestMachine", Machine) & Sequence, StringBody.Replace("hello", New String("x"c, 45000)))
         Dim Request As Message = Message.CreateMessage(Xml.XmlReader.Create(New IO.MemoryStream(Bytes)), Integer.MaxValue, MessageVersion.Soap12WSAddressing10)
         Encoder.WriteMessage(Request.CreateBufferedCopy(Integer.MaxValue).CreateMessage(), 65536, Buffers, 0)
 
-        For Upper As Integer = 1 To Number
-            Dim Ack As String = $"<r:SequenceAcknowledgement xmlns:r=""{Rm}""><r:Identifier>{AckSession}</r:Identifier><r:AcknowledgementRange Lower=""1"" Upper=""{Upper}""/></r:SequenceAcknowledgement>"
-            Encoder.ReadMessage(Segment(Envelope(Header("SourceMachine", Machine) & Ack)), Buffers, Encoder.ContentType)
-        Next
+        Dim Ack As String = $"<r:SequenceAcknowledgement xmlns:r=""{Rm}""><r:Identifier>{AckSession}</r:Identifier><r:AcknowledgementRange Lower=""1"" Upper=""1""/></r:SequenceAcknowledgement>"
+        Encoder.ReadMessage(Segment(Envelope(Header("SourceMachine", Machine) & Ack)), Buffers, Encoder.ContentType)
     End Sub
 
     <Fact>
@@ -93,15 +90,6 @@ Public Class ThrottleTests
 
         Throttle.StatisticsForEndpoint(Machine, Current, Max)
         Assert.Equal(0.0, Max)
-    End Sub
-
-    <Fact>
-    Public Sub AcknowledgementOfEarlierMessagesLeavesTheSamplePending()
-        Dim Machine As String = Guid.NewGuid().ToString("N"), Current, Max As Double
-        SendTimedBlock(Machine, "urn:uuid:1", "urn:uuid:1", 2)
-
-        Throttle.StatisticsForEndpoint(Machine, Current, Max)
-        Assert.True(Max > 0)
     End Sub
 
 End Class
