@@ -4,14 +4,6 @@ Imports MELRADEXStdEnumLib
 Imports MELRADEXStdBaseWLib
 
 Public Class MELRADEXThrottle
-   '===================================================================================================================
-   '  III  N     N  TTTTTTT  EEEEEEE  GRRRRR      AAA    TTTTTTT  EEEEEE  DDDDD
-   '   I   NN    N     T     E        G    G    A   A      T     E       D    D
-   '   I   N N   N     T     EEEE     G         A     A     T     EEEE    D     D
-   '   I   N  N  N     T     E        G  GGG    AAAAAAA     T     E       D     D
-   '   I   N   N N     T     E        G    G    A     A     T     E       D    D
-   '  III  N     N     T     EEEEEEE  GGGGGG    A     A     T     EEEEEE  DDDDD
-   '===================================================================================================================
    Public Shared ReadOnly Property cMELRADEXThrottle() As MELRADEXThrottle
       Get
          Return _cMELRADEXThrottle
