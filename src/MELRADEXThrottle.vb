@@ -653,7 +653,7 @@ Public Class MELRADEXThrottle
          Try
             Dim AckSession As String
             Dim AckHigh As Long
-            Dim StartTimerElaspedMS As Double
+            Dim StartTimerElapsedMS As Double
             Dim BytesPerMS As Double
 
             ' Reads that arrive while a sample is pending are added even when the acknowledgement
@@ -672,10 +672,10 @@ Public Class MELRADEXThrottle
                Exit Sub
             End If
 
-            StartTimerElaspedMS = MELRADEXBaseW.HighResTimer() - .TimedMsgStart
+            StartTimerElapsedMS = MELRADEXBaseW.HighResTimer() - .TimedMsgStart
             ' An acknowledgement range that starts above the timed message, or a reply later than
             ' 1000 ms, gives no sample.
-            If AckLow > .TimedMsgNumber OrElse StartTimerElaspedMS > 1000 Then
+            If AckLow > .TimedMsgNumber OrElse StartTimerElapsedMS > 1000 Then
                .TimedMsgNumber = 0
                Exit Sub
             End If
@@ -684,7 +684,7 @@ Public Class MELRADEXThrottle
             ' TimedMsgBytes long. Example: timed message 10 of 50,000 bytes, AckHigh 12, 2,000
             ' read bytes and 40 ms give (50,000 × 3 + 2,000) / 40 = 3,800 bytes/ms, logged as
             ' 30,400 Kbps.
-            BytesPerMS = ((.TimedMsgBytes * (AckHigh - .TimedMsgNumber + 1)) + .TimedMsgReadBytes) / StartTimerElaspedMS
+            BytesPerMS = ((.TimedMsgBytes * (AckHigh - .TimedMsgNumber + 1)) + .TimedMsgReadBytes) / StartTimerElapsedMS
 
             ' The timer averages these accumulated samples into CurrentBytesPerMS and then clears
             ' them.
@@ -701,14 +701,14 @@ Public Class MELRADEXThrottle
                   TraceMsg.AppendFormat("TimedBlock New MaxKbps={0:n0}, TimedMsgNumber={1:n0}, AckHigh={2:n0}, Endpoint={3}, " &
                                         "TimedMsgBytesCount={4:n0}, MessageDuration={5:n3}, TimedMsgBytes={6:n0}, TimedMsgReadBytes={7:n0}, TimedMsgWriteBytes={8:n0}",
                                         .MaxBytesPerMS * 8, .TimedMsgNumber, AckHigh, .TransStats.URIPath,
-                                        .TimedMsgBytesCount, StartTimerElaspedMS, .TimedMsgBytes, .TimedMsgReadBytes, .TimedMsgWriteBytes)
+                                        .TimedMsgBytesCount, StartTimerElapsedMS, .TimedMsgBytes, .TimedMsgReadBytes, .TimedMsgWriteBytes)
                End If
             ElseIf TraceMsg IsNot Nothing AndAlso (LogDetailLevel And MELRADEXEnums.LogDetailLevels.Detail7) <> 0 Then
                TraceMsg.Append(vbCrLf)
                TraceMsg.AppendFormat("TimedBlock Kbps={0:n0}, TimedMsgNumber={1:n0}, AckHigh={2:n0}, Endpoint={3}, " &
                                      "TimedMsgBytesCount={4:n0}, MessageDuration={5:n3}, TimedMsgBytes={6:n0}, TimedMsgReadBytes={7:n0}, TimedMsgWriteBytes={8:n0}",
                                      BytesPerMS * 8, .TimedMsgNumber, AckHigh, .TransStats.URIPath,
-                                     .TimedMsgBytesCount, StartTimerElaspedMS, .TimedMsgBytes, .TimedMsgReadBytes, .TimedMsgWriteBytes)
+                                     .TimedMsgBytesCount, StartTimerElapsedMS, .TimedMsgBytes, .TimedMsgReadBytes, .TimedMsgWriteBytes)
             End If
 
             ' Every endpoint sample also feeds the agent-wide average and peak.
@@ -1387,7 +1387,7 @@ Public Class MELRADEXThrottle
          If cMELRADEX IsNot Nothing AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then TraceMsg = New Text.StringBuilder(4096)
 
          Dim stats As TransmissionStats
-         Dim IntervalKBytesPerMS As Double
+         Dim IntervalBytesPerMS As Double
 
          SyncLock m_LockObj
             For Each stats In m_TransStatsByEndpoint.Values
@@ -1407,12 +1407,12 @@ Public Class MELRADEXThrottle
                   .TimedMsgBytesMSAccum = 0
                   .TimedMsgBytesCount = 0
 
-                  IntervalKBytesPerMS = .BytesInInterval / IntervalMS
+                  IntervalBytesPerMS = .BytesInInterval / IntervalMS
 
                   ' Adjust the Dynamic endpoint limit
                   If .LimitPercentOfNet < 1 Then
                      ' m_SystemMinLimitBytesMS is available to the system independent of any Job using up the SAN Pipe
-                     ' IntervalKBytesPerMS is the average band width adj for any data blocks of different size
+                     ' IntervalBytesPerMS is the average band width adj for any data blocks of different size
                      ' Calc the dynamic limit based on what other bandwidth is available.
                      If .MaxBytesPerMS < m_SystemMinLimitBytesMS Then
                         ' Until a peak of at least m_SystemMinLimitBytesMS has been measured there
@@ -1422,7 +1422,7 @@ Public Class MELRADEXThrottle
                         ' Peak minus (measured rate minus own counted rate), times the percentage,
                         ' floored at m_SystemMinLimitBytesMS. Example: peak 1,000, measured 600,
                         ' counted 200 bytes/ms at 50 % give (1,000 − 400) × 0.5 = 300 bytes/ms.
-                        .LimitDynBytesPerMS = (.MaxBytesPerMS - (.CurrentBytesPerMS - IntervalKBytesPerMS)) _
+                        .LimitDynBytesPerMS = (.MaxBytesPerMS - (.CurrentBytesPerMS - IntervalBytesPerMS)) _
                                               * .LimitPercentOfNet
 
                         If .LimitDynBytesPerMS < m_SystemMinLimitBytesMS Then .LimitDynBytesPerMS = m_SystemMinLimitBytesMS
@@ -1437,7 +1437,7 @@ Public Class MELRADEXThrottle
                      If TraceMsg.Length > 0 Then TraceMsg.Append(vbCrLf)
                      TraceMsg.AppendFormat("m_Timer MachineName={0}, CurrentKbps={1:n0}, MaxKbps={2:n0}, LimitKbps={3:n0}, LimitDynKbps={4:n0}, SureSyncKbps={5:n0}",
                                            .TransStats.URIPath,
-                                           .CurrentBytesPerMS * 8, .MaxBytesPerMS * 8, .LimitBytesPerMS * 8, .LimitDynBytesPerMS * 8, IntervalKBytesPerMS * 8)
+                                           .CurrentBytesPerMS * 8, .MaxBytesPerMS * 8, .LimitBytesPerMS * 8, .LimitDynBytesPerMS * 8, IntervalBytesPerMS * 8)
                   End If
 
                   ' BytesInInterval restarts at 0 each pass, in step with the new m_LastTimerStart
@@ -1463,16 +1463,16 @@ Public Class MELRADEXThrottle
                .TimedMsgBytesCount = 0
                .TimedMsgBytesMSAccum = 0
 
-               IntervalKBytesPerMS = .BytesInInterval / IntervalMS
+               IntervalBytesPerMS = .BytesInInterval / IntervalMS
                ' Adjust the Dynamic system limit
                If .LimitPercentOfNet < 1 Then
                   ' m_SystemMinLimitBytesMS is available to the system independent of any Job using up the SAN Pipe
-                  ' IntervalKBytesPerMS is the average band width adj for any data blocks of different size
+                  ' IntervalBytesPerMS is the average band width adj for any data blocks of different size
                   ' Calc the dynamic limit based on what other bandwidth is available.
                   If .MaxBytesPerMS < m_SystemMinLimitBytesMS Then
                      .LimitDynBytesPerMS = 0
                   Else
-                     .LimitDynBytesPerMS = (.MaxBytesPerMS - (.CurrentBytesPerMS - IntervalKBytesPerMS)) _
+                     .LimitDynBytesPerMS = (.MaxBytesPerMS - (.CurrentBytesPerMS - IntervalBytesPerMS)) _
                                            * .LimitPercentOfNet
 
                      If .LimitDynBytesPerMS < m_SystemMinLimitBytesMS Then .LimitDynBytesPerMS = m_SystemMinLimitBytesMS
@@ -1484,7 +1484,7 @@ Public Class MELRADEXThrottle
                If TraceMsg IsNot Nothing AndAlso (cMELRADEX.cMELRADEXLog.DetailLevel And MELRADEXEnums.LogDetailLevels.Detail7) <> 0 Then
                   If TraceMsg.Length > 0 Then TraceMsg.Append(vbCrLf)
                   TraceMsg.AppendFormat("m_Timer System CurrentKbps={0:n0}, MaxKbps={1:n0}, LimitKbps={2:n0}, LimitDynKbps={3:n0}, SureSyncKbps={4:n0}",
-                                        .CurrentBytesPerMS * 8, .MaxBytesPerMS * 8, .LimitBytesPerMS * 8, .LimitDynBytesPerMS * 8, IntervalKBytesPerMS * 8)
+                                        .CurrentBytesPerMS * 8, .MaxBytesPerMS * 8, .LimitBytesPerMS * 8, .LimitDynBytesPerMS * 8, IntervalBytesPerMS * 8)
                End If
 
                .BytesInInterval = 0.0
@@ -1502,19 +1502,19 @@ Public Class MELRADEXThrottle
 
                   ' Adjust the Dynamic Job Limit to account for other max machine limits available in the system
                   If .LimitPercentOfNet < 1 Then
-                     For Each jobstats_byjob_byep In .JobEndpointDict.Values
-                        With jobstats_byjob_byep
-                           ' IntervalKBytesPerMS is the average band width adj for any data blocks of different size. 
+                     For Each JobToEndpointStats In .JobEndpointDict.Values
+                        With JobToEndpointStats
+                           ' IntervalBytesPerMS is the average band width adj for any data blocks of different size. 
                            ' Calc the dynamic limit based on what other bandwidth is available.
-                           IntervalKBytesPerMS = jobstats_byjob_byep.BytesInInterval / IntervalMS
+                           IntervalBytesPerMS = .BytesInInterval / IntervalMS
 
                            '.EndpointData.MaxBytesPerMS will most likely NEVER reach .EndpointData.LimitBytesPerMS due to other agent processes competing for transmission bandwidth
-                           If jobstats_byjob_byep.EndpointData.MaxBytesPerMS > m_SystemMinLimitBytesMS Then
+                           If .EndpointData.MaxBytesPerMS > m_SystemMinLimitBytesMS Then
                               ' Combines the endpoint's peak and measured rate with this job's own
                               ' share of the interval traffic and the job's percentage. When the
                               ' endpoint peak is at or below the floor, the previous value stays
                               ' in place.
-                              .LimitDynBytesPerMS = (.EndpointData.MaxBytesPerMS - (.EndpointData.CurrentBytesPerMS - IntervalKBytesPerMS)) _
+                              .LimitDynBytesPerMS = (.EndpointData.MaxBytesPerMS - (.EndpointData.CurrentBytesPerMS - IntervalBytesPerMS)) _
                                                     * stats.LimitPercentOfNet
 
                               If .LimitDynBytesPerMS < m_SystemMinLimitBytesMS Then .LimitDynBytesPerMS = m_SystemMinLimitBytesMS
@@ -1523,7 +1523,7 @@ Public Class MELRADEXThrottle
                            If TraceMsg IsNot Nothing AndAlso (cMELRADEX.cMELRADEXLog.DetailLevel And MELRADEXEnums.LogDetailLevels.Detail7) <> 0 Then
                               Dim ToEndpointPercent As Double = 0
                               If .EndpointData.CurrentBytesPerMS > 0 Then
-                                 ToEndpointPercent = (IntervalKBytesPerMS * 100) / .EndpointData.CurrentBytesPerMS
+                                 ToEndpointPercent = (IntervalBytesPerMS * 100) / .EndpointData.CurrentBytesPerMS
                               End If
 
                               Dim MaxPercent As Double = 0
@@ -1537,16 +1537,16 @@ Public Class MELRADEXThrottle
                                                     "LimitCurKbps={5:n0}, SureSync/Cur={6:n1}%, MaxKbps={7:n0}, Cur/Max={8:n1}%",
                                                     stats.TransStats.JobId.ToString,
                                                     stats.LimitBytesPerMS * 8,
-                                                    jobstats_byjob_byep.LimitDynBytesPerMS * 8,
+                                                    .LimitDynBytesPerMS * 8,
                                                     .EndpointData.TransStats.URIPath,
-                                                    IntervalKBytesPerMS * 8,
+                                                    IntervalBytesPerMS * 8,
                                                     .EndpointData.CurrentBytesPerMS * 8,
                                                     ToEndpointPercent,
                                                     .EndpointData.MaxBytesPerMS * 8,
                                                     MaxPercent)
                            End If
 
-                           jobstats_byjob_byep.BytesInInterval = 0.0
+                           .BytesInInterval = 0.0
                         End With
                      Next
                   Else
@@ -1560,7 +1560,7 @@ Public Class MELRADEXThrottle
                   .BytesInInterval = 0.0
                End With
             Next 'stats
-         End SyncLock     ' Release _TransStatsByEndpoint and Joblist
+         End SyncLock     ' Release m_TransStatsByEndpoint and m_TransStatsByJob
 
          If TraceMsg IsNot Nothing AndAlso TraceMsg.Length > 0 Then cMELRADEX.cMELRADEXLog.InsertMsg(TraceMsg.ToString, True, True)
          ' The next interval is measured from the time read at the start of this pass, not from
