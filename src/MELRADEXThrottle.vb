@@ -1698,9 +1698,7 @@ Public Class MELRADEXThrottle
 
          If (LogDetailLevel And MELRADEXEnums.LogDetailLevels.Detail8) = 0 Then Exit Sub
 
-         Dim msg As System.ServiceModel.Channels.Message = Message
-
-         If msg.Headers Is Nothing Then
+         If Message.Headers Is Nothing Then
             TraceMsg.Append(vbCrLf)
             TraceMsg.Append("No Headers present.")
             Exit Sub
@@ -1714,27 +1712,27 @@ Public Class MELRADEXThrottle
 
          TraceMsg.Append(vbCrLf)
          TraceMsg.AppendFormat("Message.Headers MessageId={0}, RelatesTo={1}, Action={2}, Count={3:n0}",
-                               UniqueMsgIdString(msg.Headers.MessageId), UniqueMsgIdString(msg.Headers.RelatesTo),
-                               msg.Headers.Action, msg.Headers.Count)
+                               UniqueMsgIdString(Message.Headers.MessageId), UniqueMsgIdString(Message.Headers.RelatesTo),
+                               Message.Headers.Action, Message.Headers.Count)
 
          TraceMsg.Append(vbCrLf)
          TraceMsg.AppendFormat("MessageNumber={0:n0}, SessionId={1}, AckLow={2:n0}, AckHigh={3:n0}, AckSession={4}",
                                MsgNumber, SessionId, AckLow, AckHigh, AckSession)
 
          TraceMsg.Append(vbCrLf)
-         If msg.Headers.To IsNot Nothing Then
-            TraceMsg.AppendFormat("To={0}", msg.Headers.To.AbsoluteUri)
+         If Message.Headers.To IsNot Nothing Then
+            TraceMsg.AppendFormat("To={0}", Message.Headers.To.AbsoluteUri)
          End If
-         If msg.Headers.From IsNot Nothing Then
-            TraceMsg.AppendFormat(", Headers.From={0}", msg.Headers.From.Uri.AbsoluteUri)
+         If Message.Headers.From IsNot Nothing Then
+            TraceMsg.AppendFormat(", Headers.From={0}", Message.Headers.From.Uri.AbsoluteUri)
          End If
-         If msg.Headers.ReplyTo IsNot Nothing Then
-            TraceMsg.AppendFormat(", ReplyTo={0}", msg.Headers.ReplyTo.Uri.AbsoluteUri)
+         If Message.Headers.ReplyTo IsNot Nothing Then
+            TraceMsg.AppendFormat(", ReplyTo={0}", Message.Headers.ReplyTo.Uri.AbsoluteUri)
          End If
 
          Dim reader As System.Xml.XmlDictionaryReader
 
-         reader = msg.Headers.GetReaderAtHeader(0)
+         reader = Message.Headers.GetReaderAtHeader(0)
 
          Dim indent As Integer = 0
          While Not reader.EOF
@@ -1816,9 +1814,6 @@ Public Class MELRADEXThrottle
                Exit While
             End If
          End While
-
-         reader = Nothing
-         msg = Nothing
       Catch ex As Exception
          cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
       End Try
