@@ -241,8 +241,8 @@ Public Class CountingEncoder
 
     Public Overrides Function WriteMessage(ByVal message As Message, ByVal maxMessageSize As Integer, ByVal bufferManager As BufferManager, ByVal messageOffset As Integer) As ArraySegment(Of Byte)
 
-        ' Never assigned here, so 0 goes to SaveWriteStatistics unless that call sets it.
-        Dim WcfMessageType As Integer
+        ' Never assigned here, so SaveWriteStatistics adds an unencoded length of 0 to WriteDataBytes.
+        Dim UnencodedLength As Integer
         Dim saveLogTaskId As String = cMELRADEX.LogTaskId
         Dim answer As ArraySegment(Of Byte) = Nothing
 
@@ -258,7 +258,7 @@ Public Class CountingEncoder
             ' The MaxMessageSize configured on the binding element goes to the throttle, while the
             ' log line shows the maxMessageSize argument; the two may differ.
             If Not MELRADEXThrottle.cMELRADEXThrottle Is Nothing Then
-                MELRADEXThrottle.cMELRADEXThrottle.SaveWriteStatistics(answer.Count, message, WcfMessageType, LogMsg, LogDetailLevel, m_BindingElement.ServiceType, m_BindingElement.MaxMessageSize)
+                MELRADEXThrottle.cMELRADEXThrottle.SaveWriteStatistics(answer.Count, message, UnencodedLength, LogMsg, LogDetailLevel, m_BindingElement.ServiceType, m_BindingElement.MaxMessageSize)
             End If
 
             If Not LogMsg Is Nothing Then
@@ -297,7 +297,7 @@ Public Class CountingEncoder
     ''' </summary>
     Public Overloads Function WriteMessage(ByVal message As Message, ByVal maxMessageSize As Integer, ByVal bufferManager As BufferManager) As ArraySegment(Of Byte)
 
-        Dim WcfMessageType As Integer
+        Dim UnencodedLength As Integer
         Dim saveLogTaskId As String = cMELRADEX.LogTaskId
         Dim answer As ArraySegment(Of Byte) = Nothing
 
@@ -310,7 +310,7 @@ Public Class CountingEncoder
             answer = Me.m_InnerEncoder.WriteMessage(message, maxMessageSize, bufferManager)
 
             If Not MELRADEXThrottle.cMELRADEXThrottle Is Nothing Then
-                MELRADEXThrottle.cMELRADEXThrottle.SaveWriteStatistics(answer.Count, message, WcfMessageType, LogMsg, LogDetailLevel, m_BindingElement.ServiceType, m_BindingElement.MaxMessageSize)
+                MELRADEXThrottle.cMELRADEXThrottle.SaveWriteStatistics(answer.Count, message, UnencodedLength, LogMsg, LogDetailLevel, m_BindingElement.ServiceType, m_BindingElement.MaxMessageSize)
             End If
 
             If Not LogMsg Is Nothing Then
@@ -347,7 +347,7 @@ Public Class CountingEncoder
     Public Overrides Sub WriteMessage(ByVal message As Message, ByVal stream As Stream)
 
         Dim saveLogTaskId As String = cMELRADEX.LogTaskId
-        Dim WcfMessageType As Integer
+        Dim UnencodedLength As Integer
         Dim Written As Boolean
 
         Try
@@ -366,7 +366,7 @@ Public Class CountingEncoder
 
             '2017-02-09
             If Not MELRADEXThrottle.cMELRADEXThrottle Is Nothing Then
-                MELRADEXThrottle.cMELRADEXThrottle.SaveWriteStatistics(0, message, WcfMessageType, LogMsg, LogDetailLevel, m_BindingElement.ServiceType, m_BindingElement.MaxMessageSize)
+                MELRADEXThrottle.cMELRADEXThrottle.SaveWriteStatistics(0, message, UnencodedLength, LogMsg, LogDetailLevel, m_BindingElement.ServiceType, m_BindingElement.MaxMessageSize)
             End If
 
             If Not LogMsg Is Nothing Then
