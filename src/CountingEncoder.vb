@@ -103,7 +103,7 @@ Public Class CountingEncoder
             WriteTraceLines(LogMsg, LogDetailLevel)
 
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex)
             If message Is Nothing Then Throw
         Finally
             ' Runs on success and failure alike, so the caller's task id is always restored.
@@ -148,7 +148,7 @@ Public Class CountingEncoder
             WriteTraceLines(LogMsg, LogDetailLevel)
 
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex)
             If message Is Nothing Then Throw
         Finally
             cMELRADEX.LogTaskId = saveLogTaskId
@@ -187,7 +187,7 @@ Public Class CountingEncoder
 
             WriteTraceLines(LogMsg, LogDetailLevel)
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex)
             If message Is Nothing Then Throw
         Finally
             cMELRADEX.LogTaskId = saveLogTaskId
@@ -229,7 +229,7 @@ Public Class CountingEncoder
             WriteTraceLines(LogMsg, LogDetailLevel)
 
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex)
             If message Is Nothing Then Throw
         Finally
             cMELRADEX.LogTaskId = saveLogTaskId
@@ -270,7 +270,7 @@ Public Class CountingEncoder
 
             WriteTraceLines(LogMsg, LogDetailLevel)
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex)
             ' Write without throttle info, just in case
             'following 3 statements moved from Finally clause, so no exception handling is required here
             If answer.Count = 0 Then
@@ -322,7 +322,7 @@ Public Class CountingEncoder
 
             WriteTraceLines(LogMsg, LogDetailLevel)
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex)
             'in case ServiceBrokerHub nake down (BufferSize), still attempt to write entry in SPIFILeJrnl 
             'attempt at Answer = Me.m_InnerEncoder.WriteMessage, 
             '  then  not run Finally clause statements in this case.  
@@ -376,7 +376,7 @@ Public Class CountingEncoder
 
             WriteTraceLines(LogMsg, LogDetailLevel)
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex)
             If Not Written Then Throw
         Finally
             cMELRADEX.LogTaskId = saveLogTaskId

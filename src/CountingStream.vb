@@ -110,7 +110,7 @@ Public Class CountingStream
                                                       True, True)
             End If
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex)
         End Try
 
         Return answer
@@ -143,7 +143,7 @@ Public Class CountingStream
                 MELRADEXThrottle.cMELRADEXThrottle.IncrementWriteStreamCounters(m_JobId, m_TaskId, m_MachineName, count, LogDetailLevel, LogMsg)
             End If
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, CType(0, MELRADEXBase.EventSeverity), CType(0, MELRADEXBase.EventCategory), ex)
+            cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex)
         End Try
 
     End Sub
